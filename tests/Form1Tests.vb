@@ -15,9 +15,13 @@ Public Class Form1Tests
     ' What the loopback server answers to each request; a test changes it to change the lines.
     Private reply As String
 
-    Private Shared Function Reply2(ByVal status1 As String, ByVal status2 As String) As String
-        Return "<voiceguideMsg><line><id>1</id><devices>d1</devices><status>" & status1 & "</status></line>" &
-            "<line><id>2</id><devices>d2</devices><status>" & status2 & "</status></line></voiceguideMsg>"
+    ' A reply with one line per status, ids from 1.
+    Private Shared Function LinesReply(ByVal ParamArray statuses As String()) As String
+        Dim lines As New StringBuilder("<voiceguideMsg>")
+        For i As Integer = 0 To statuses.Length - 1
+            lines.Append("<line><id>" & (i + 1) & "</id><devices>d</devices><status>" & statuses(i) & "</status></line>")
+        Next
+        Return lines.Append("</voiceguideMsg>").ToString()
     End Function
 
     ' A loopback listener that answers each linestatus request with the current reply.
@@ -84,7 +88,7 @@ Public Class Form1Tests
 
     <Fact>
     Public Sub ConnectPollsAndUpdatesRowsInPlace()
-        reply = Reply2("Idle", "Ringing")
+        reply = LinesReply("Idle", "Ringing")
         Using form As Form1 = Connect(ShowForm(), StartServer())
             Assert.Equal("Connected", form.btnConnect.Text)
             Assert.False(form.btnConnect.Enabled)
@@ -93,7 +97,7 @@ Public Class Form1Tests
             Assert.Equal("2", row.Text)
             Assert.Equal("Ringing", row.SubItems(1).Text)
 
-            reply = Reply2("Idle", "Connected")
+            reply = LinesReply("Idle", "Connected")
             Assert.True(PumpUntil(Function() row.SubItems(1).Text = "Connected"))
             Assert.Same(row, form.ListView1.Items(1))
             Assert.Equal(2, form.ListView1.Items.Count)
@@ -103,11 +107,7 @@ Public Class Form1Tests
 
     <Fact>
     Public Sub ReplyLongerThanOneReadBuildsAllRows()
-        Dim lines As New StringBuilder()
-        For id As Integer = 1 To 40
-            lines.Append("<line><id>" & id & "</id><devices>d</devices><status>Idle</status></line>")
-        Next
-        reply = "<voiceguideMsg>" & lines.ToString() & "</voiceguideMsg>"
+        reply = LinesReply(Enumerable.Repeat("Idle", 40).ToArray())
         Assert.True(reply.Length > 1024)
         Using form As Form1 = Connect(ShowForm(), StartServer())
             Assert.True(PumpUntil(Function() form.ListView1.Items.Count = 40))
