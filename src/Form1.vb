@@ -51,9 +51,9 @@ Public Class Form1
                 Me.Invoke(New HandleInitiateConnectionExceptionDelegate(AddressOf HandleInitiateConnectionException), New Object() {ex}) ' Re-Invoke the GUI thread
                 Exit Sub
             End If
-            ' Only this exact message text takes the short path. Any other text, including a
-            ' translated one, falls through to the full dump below.
-            If ex.Message = "No connection could be made because the target machine actively refused it" Then
+            ' A refused connection takes the short path, whatever the runtime's message text.
+            ' Any other failure falls through to the full dump below.
+            If TypeOf ex Is SocketException AndAlso CType(ex, SocketException).SocketErrorCode = SocketError.ConnectionRefused Then
                 MsgBox("Connection could not be made. Check if VoiceGuide is running.")
                 ListView1.Items.Clear()
                 Exit Sub
