@@ -117,6 +117,8 @@ Public Class Form1
             timerStatusPoll.Interval = 1000
             cmbRefreshInterval.DropDownStyle = ComboBoxStyle.DropDownList       'Set User input to nothing (View only)
             Me.Text = "VoiceGuide Status Monitor v1.2"
+            ' Autoscaling after InitializeComponent moves what Form1_Resize placed; place it again.
+            Form1_Resize(Me, EventArgs.Empty)
         Catch ex As Exception
             MsgBox("[Form1_Load]:" + ex.Message)
         End Try

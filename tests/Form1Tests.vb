@@ -83,6 +83,7 @@ Public Class Form1Tests
             Assert.Equal("Status", form.ListView1.Columns(1).Text)
             Assert.Equal(10, form.cmbRefreshInterval.Items.Count)
             Assert.Equal("1 second", form.cmbRefreshInterval.SelectedItem)
+            Assert.True(form.cmbRefreshInterval.Right <= form.ClientSize.Width)
         End Using
     End Sub
 
