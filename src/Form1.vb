@@ -255,19 +255,25 @@ Public Class Form1
 
     Protected Delegate Sub UiUpdate_OnRxVoiceguideMsgDelegate(ByVal strRx As String)
     ''' <summary>
-    ''' The tail check and interval changes below run before the thread check, on whichever thread
-    ''' called. strRx always contains the 16-character closing tag here, so Substring cannot go
-    ''' negative.
+    ''' strRx always contains the 16-character closing tag here, so Substring cannot go negative.
     ''' </summary>
     Protected Sub UiUpdate_OnRxVoiceguideMsg(ByVal strRx As String)
         Dim doc As New System.Xml.XmlDocument()
+
+        If isMainThread() = False Then
+            Me.Invoke(New UiUpdate_OnRxVoiceguideMsgDelegate(AddressOf UiUpdate_OnRxVoiceguideMsg), New Object() {strRx})  ' Re-Invoke the GUI thread
+            Exit Sub
+        End If
 
         'Check the $strRx vars for overflow
         If strRx.Substring(strRx.Length - 16, 16) <> "</voiceguideMsg>" Then
             'If we have an overflow, then backoff from our polling a bit
             timerStatusPoll.Interval = DROP_BACK_SPEED_ON_TRX_ERROR
             ' Text after the closing tag, such as the start of another reply, is treated as
-            ' overflow. The whole reply is dropped.
+            ' overflow. The whole reply is dropped and the poll goes on at the back-off interval.
+            If cmbRefreshInterval.SelectedItem.ToString <> "Disabled" Then
+                timerStatusPoll.Start()
+            End If
             Exit Sub
         Else
             'else reset our polling speed to what it used to be 
@@ -285,11 +291,6 @@ Public Class Form1
         Dim nodeList As System.Xml.XmlNodeList
         Dim xmlstring As String
         Try
-            If isMainThread() = False Then
-                Me.Invoke(New UiUpdate_OnRxVoiceguideMsgDelegate(AddressOf UiUpdate_OnRxVoiceguideMsg), New Object() {strRx})  ' Re-Invoke the GUI thread
-                Exit Sub
-            End If
-
             ' The reply may hold several top-level elements. Wrapping them in root gives LoadXml
             ' the single root element XML requires.
             xmlstring = ("<?xml version=""1.0"" ?><root>" + strRx + "</root>")

@@ -107,6 +107,22 @@ Public Class Form1Tests
     End Sub
 
     <Fact>
+    Public Sub OverflowReplyBacksOffAndNextCleanReplyRestores()
+        reply = LinesReply("Idle")
+        Using form As Form1 = Connect(ShowForm(), StartServer())
+            Assert.True(PumpUntil(Function() form.ListView1.Items.Count = 1))
+            reply = LinesReply("Ringing") & "<voiceguideMsg>"
+            Assert.True(PumpUntil(Function() form.timerStatusPoll.Interval = 5000))
+            Assert.True(form.timerStatusPoll.Enabled)
+            Assert.Equal("Idle", form.ListView1.Items(0).SubItems(1).Text)
+
+            reply = LinesReply("Connected")
+            Assert.True(PumpUntil(Function() form.ListView1.Items(0).SubItems(1).Text = "Connected"))
+            Assert.Equal(1000, form.timerStatusPoll.Interval)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ReplyLongerThanOneReadBuildsAllRows()
         reply = LinesReply(Enumerable.Repeat("Idle", 40).ToArray())
         Assert.True(reply.Length > 1024)
