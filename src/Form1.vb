@@ -297,6 +297,10 @@ Public Class Form1
             doc.LoadXml(xmlstring)
         Catch ex As Exception
             MsgBox("[UiUpdate_OnRxVoiceguideMsg]1: " + ex.Message + vbCrLf + strRx)
+            ' A bad reply is dropped; polling goes on once the box is closed.
+            If cmbRefreshInterval.SelectedItem.ToString <> "Disabled" Then
+                timerStatusPoll.Start()
+            End If
             Exit Sub
         End Try
 
@@ -348,13 +352,16 @@ Public Class Form1
 
             lblLastUpdate.Text = "Last Update: " + Now.ToLocalTime
 
-            ' The timer restarts only after a full successful update, keeping at most one request
+            ' The timer restarts only once the reply is handled, keeping at most one request
             ' outstanding.
             If cmbRefreshInterval.SelectedItem.ToString <> "Disabled" Then
                 timerStatusPoll.Start()
             End If
         Catch ex As Exception
             MsgBox("[UiUpdate_OnRxVoiceguideMsg]2: " + ex.Message)
+            If cmbRefreshInterval.SelectedItem.ToString <> "Disabled" Then
+                timerStatusPoll.Start()
+            End If
             Exit Sub
         End Try
     End Sub

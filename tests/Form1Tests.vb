@@ -123,6 +123,36 @@ Public Class Form1Tests
     End Sub
 
     <Fact>
+    Public Sub BadReplyIsReportedAndPollingGoesOn()
+        reply = LinesReply("Idle")
+        Using form As Form1 = Connect(ShowForm(), StartServer())
+            Assert.True(PumpUntil(Function() form.ListView1.Items.Count = 1))
+            ' One reply that does not parse, one whose line lacks its status; each opens a box,
+            ' which this timer closes.
+            Dim boxes As Integer = 0
+            Using closer As New System.Windows.Forms.Timer With {.Interval = 100}
+                AddHandler closer.Tick,
+                    Sub()
+                        For Each open As Form In Application.OpenForms
+                            If open IsNot form Then
+                                open.Close()
+                                boxes += 1
+                                Exit For
+                            End If
+                        Next
+                    End Sub
+                closer.Start()
+                reply = "<voiceguideMsg><line></voiceguideMsg>"
+                Assert.True(PumpUntil(Function() boxes = 1))
+                reply = "<voiceguideMsg><line><id>1</id><devices>d</devices></line></voiceguideMsg>"
+                Assert.True(PumpUntil(Function() boxes = 2))
+            End Using
+            reply = LinesReply("Ringing")
+            Assert.True(PumpUntil(Function() form.ListView1.Items(0).SubItems(1).Text = "Ringing"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ReplyLongerThanOneReadBuildsAllRows()
         reply = LinesReply(Enumerable.Repeat("Idle", 40).ToArray())
         Assert.True(reply.Length > 1024)
