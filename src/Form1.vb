@@ -155,6 +155,7 @@ Public Class Form1
         Try
             Dim s As Socket = Nothing
             Dim hostEntry As IPHostEntry = Nothing
+            Dim lastError As SocketException = Nothing
 
             'Get host related info.
             hostEntry = Dns.GetHostEntry(server)
@@ -167,21 +168,31 @@ Public Class Form1
                 Dim ipe As New IPEndPoint(address, port)
                 Dim tempSocket As New Socket(ipe.AddressFamily, SocketType.Stream, ProtocolType.Tcp)
 
-                ' A refused or failed Connect throws. That ends the loop in the Catch, so later
-                ' addresses in the list are not tried.
-                tempSocket.Connect(ipe)
+                ' A refused or failed Connect goes on to the next address in the list.
+                Try
+                    tempSocket.Connect(ipe)
+                Catch ex As SocketException
+                    tempSocket.Close()
+                    lastError = ex
+                    Continue For
+                End Try
 
                 If tempSocket.Connected Then
                     s = tempSocket
                     Exit For
                 Else
+                    tempSocket.Close()
                     MsgBox("[ConnectSocket]:Connection could not be made to " + server + " : " + CStr(port))
                     Continue For
                 End If
 
             Next address
 
-            ' Nothing when the address list is empty or no address connected.
+            ' When no address connected, the last refused or failed Connect goes to the Catch below.
+            If s Is Nothing AndAlso lastError IsNot Nothing Then
+                Throw lastError
+            End If
+            ' Otherwise Nothing, as when the address list is empty.
             Return s
 
         Catch ex As Exception
