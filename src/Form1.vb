@@ -323,10 +323,11 @@ Public Class Form1
             Dim strLineName As String
             Dim strLineStatus As String
 
-            ' The first reply builds the rows. Later replies update rows by position, so they rely
-            ' on the server sending the same lines in the same order and count.
-            If ListView1.Items.Count = 0 Then
+            ' The first reply, and any reply with another number of lines, builds the rows. A reply
+            ' with the same number of lines updates the rows in place, by position.
+            If ListView1.Items.Count <> nodeList.Count Then
                 'starting situation
+                ListView1.Items.Clear()
                 For Each node In nodeList
                     ' SelectSingleNode returns Nothing when the child is missing. InnerText then
                     ' throws, and the Catch below ends the update.
