@@ -320,7 +320,7 @@ Public Class Form1
             nodeList = doc.SelectNodes("//line")
             Dim lvitm As ListViewItem
             Dim strLineId As String
-            Dim strLineName As String
+            Dim strLineDevices As String
             Dim strLineStatus As String
 
             ' The first reply, and any reply with another number of lines, builds the rows. A reply
@@ -347,7 +347,7 @@ Public Class Form1
                     strLineId = node.SelectSingleNode("id").InnerText()
                     ' The update path also requires a devices child, which the first pass does
                     ' not.
-                    strLineName = node.SelectSingleNode("devices").InnerText()
+                    strLineDevices = node.SelectSingleNode("devices").InnerText()
                     strLineStatus = node.SelectSingleNode("status").InnerText()
 
                     lvitm = ListView1.Items(nCounter)
@@ -465,7 +465,7 @@ Public Class Form1
 	Private Shared _mainThreadId As Integer = Nothing
 
 
-	Private Sub Label1_Click(sender As System.Object, e As System.EventArgs) Handles lblLastUpdate.Click
+	Private Sub lblLastUpdate_Click(sender As System.Object, e As System.EventArgs) Handles lblLastUpdate.Click
 
 	End Sub
 End Class
