@@ -81,7 +81,7 @@ Public Class Form1
         Try
             ' A non-numeric port makes CInt throw. That lands in the Catch and the button stays
             ' enabled for another try.
-            sockVg = ConnectSocket(txtIP.Text.ToString, CInt(txtPort.Text.ToString))
+            sockVg = ConnectSocket(txtIP.Text, CInt(txtPort.Text))
             If sockVg Is Nothing = False Then
                 btnConnect.Text = "Connected"
                 btnConnect.Enabled = False
@@ -212,11 +212,10 @@ Public Class Form1
     Public Function SocketTx(ByRef sock As Socket, ByVal strTx As String) As Integer
         Try
             Dim msgTx As Byte() = Encoding.UTF8.GetBytes(strTx)
-            Dim bytes As [Byte]() = New [Byte](255) {}
 
             Try
                 ' Send the message to the connected TcpServer.
-                Dim bytesSent As Integer = sock.Send(msgTx)
+                sock.Send(msgTx)
 
             Catch e As SocketException
                 Console.WriteLine("{0} Error code: {1}.", e.Message, e.ErrorCode)
@@ -235,7 +234,7 @@ Public Class Form1
     ''' itself.
     ''' </summary>
     Public Sub SocketRxCallback(ByVal ar As IAsyncResult)
-        Dim strRx As [String] = String.Empty
+        Dim strRx As String = String.Empty
 
         Try
             Dim state As StateObject = CType(ar.AsyncState, StateObject)
@@ -288,7 +287,7 @@ Public Class Form1
             Exit Sub
         Else
             'else reset our polling speed to what it used to be 
-            If timerStatusPoll.Interval() = DROP_BACK_SPEED_ON_TRX_ERROR Then
+            If timerStatusPoll.Interval = DROP_BACK_SPEED_ON_TRX_ERROR Then
                 ' Leaves back-off only when the interval still equals the back-off value.
                 setTimerStatusPollIntervalAsPerDropdownBox()
             End If
@@ -383,10 +382,7 @@ Public Class Form1
     ''' the caller.
     ''' </summary>
     Private Sub setTimerStatusPollIntervalAsPerDropdownBox()
-        Dim strDropBoxStatus As String
         Try
-            strDropBoxStatus = cmbRefreshInterval.SelectedItem.ToString
-
             Select Case cmbRefreshInterval.SelectedItem.ToString
                 Case "Disabled"
                     timerStatusPoll.Enabled = False
