@@ -82,7 +82,7 @@ Public Class Form1
             ' A non-numeric port makes CInt throw. That lands in the Catch and the button stays
             ' enabled for another try.
             sockVg = ConnectSocket(txtIP.Text, CInt(txtPort.Text))
-            If sockVg Is Nothing = False Then
+            If sockVg IsNot Nothing Then
                 btnConnect.Text = "Connected"
                 btnConnect.Enabled = False
                 timerStatusPoll.Start()
@@ -196,11 +196,7 @@ Public Class Form1
             Return s
 
         Catch ex As Exception
-            If ex.Message.StartsWith("No connection could be made because the target machine actively refused it") Then
-                HandleInitiateConnectionException(ex)
-            Else
-                HandleInitiateConnectionException(ex)
-            End If
+            HandleInitiateConnectionException(ex)
             Return Nothing
         End Try
     End Function
@@ -429,7 +425,7 @@ Public Class Form1
             ' Stopped until the reply is processed (see the Start in UiUpdate_OnRxVoiceguideMsg),
             ' so a slow server never gets overlapping requests.
             timerStatusPoll.Stop()
-            If sockVg Is Nothing = False Then
+            If sockVg IsNot Nothing Then
 
                 'IMPORTANT - A connected socket is ASYNC by definition,
                 'If ($sock.BeginReceive() is not called properly in advance all, the below TX
