@@ -122,9 +122,5 @@ Partial Class Form1
     Friend WithEvents lblRefreshInterval As System.Windows.Forms.Label
     Friend WithEvents ListView1 As System.Windows.Forms.ListView
     Friend WithEvents lblLastUpdate As System.Windows.Forms.Label
-    Friend WithEvents textMessages As System.Windows.Forms.TextBox
-    Friend WithEvents textMessage As System.Windows.Forms.TextBox
-    Friend WithEvents textUsername As System.Windows.Forms.TextBox
-    Friend WithEvents buttonSend As System.Windows.Forms.Button
 
 End Class
